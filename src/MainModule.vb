@@ -35,8 +35,11 @@ Module MainModule
 
             End If
         ElseIf IO.File.Exists(paramProgram) Then
-            RemoveGeoTagFromImage(paramProgram)
-            MsgBox("Die Standortdaten wurden aus Bild " & IO.Path.GetFileName(paramProgram) & " entfernt.", MsgBoxStyle.Information, pgmName)
+            If RemoveGeoTagFromImage(paramProgram) Then
+                MsgBox("Die Standortdaten wurden aus Bild " & IO.Path.GetFileName(paramProgram) & " entfernt.", MsgBoxStyle.Information, pgmName)
+            Else
+                MsgBox("Die Standortdaten konnten aus Bild " & IO.Path.GetFileName(paramProgram) & " nicht entfernt werden.", MsgBoxStyle.Exclamation, pgmName)
+            End If
         Else
             MsgBox("Die angegebene Datei " & paramProgram & " konnte nicht gefunden werden.", MsgBoxStyle.Exclamation, pgmName)
 
@@ -49,7 +52,9 @@ Module MainModule
         With Microsoft.Win32.Registry.ClassesRoot
             ' The default value of the extension key names the file type. The menu entry goes
             ' under that type's shell key.
-            Dim ftype As String = .OpenSubKey(ext).GetValue("")
+            Dim extkey As Microsoft.Win32.RegistryKey = .OpenSubKey(ext)
+            Dim ftype As String = extkey.GetValue("")
+            extkey.Close()
 
             Dim mainMenuKey As Microsoft.Win32.RegistryKey
             mainMenuKey = .OpenSubKey(ftype + "\\shell", True)
@@ -61,6 +66,9 @@ Module MainModule
             Dim commandkey As Microsoft.Win32.RegistryKey
             commandkey = submenukey.CreateSubKey("command")
             commandkey.SetValue("", """" & Assembly.GetExecutingAssembly().Location & """ ""%1""")
+            commandkey.Close()
+            submenukey.Close()
+            mainMenuKey.Close()
         End With
 
     End Sub
@@ -73,7 +81,7 @@ Module MainModule
         Return principal.IsInRole(Security.Principal.WindowsBuiltInRole.Administrator)
     End Function
 
-    Private Sub RemoveGeoTagFromImage(imageFile As String)
+    Private Function RemoveGeoTagFromImage(imageFile As String) As Boolean
 
         ' Exiftool ergänzt im Originalnamen einfach das Suffix "_original".
         ' Wenn gleich mehrere Fotos nacheinander verarbeitet wurden,
@@ -103,7 +111,9 @@ Module MainModule
         Catch ex As Exception
         End Try
 
-    End Sub
+        ' Exiftool exits with 0 only if the picture could be written (or had nothing to remove).
+        Return exProc.ExitCode = 0
+    End Function
 
 
 End Module

@@ -1,5 +1,5 @@
-' Starts the built program with Mono on the display of xvfb-run, as the start does, confirms its box
-' with xdotool and checks what the job leaves behind.
+' Starts the built program with Mono on the display of xvfb-run, as the start does, reads and confirms
+' its box with xdotool and xclip and checks what the job leaves behind.
 Public Class JobTests
     Implements IDisposable
 
@@ -21,9 +21,9 @@ Public Class JobTests
         End Using
     End Function
 
-    ' Starts the program (with no argument for Nothing), waits for its box, confirms it and checks
-    ' that the program then ends.
-    Private Sub RunProgram(argument As String)
+    ' Starts the program (with no argument for Nothing), waits for its box, copies its text with
+    ' Ctrl+C, confirms it and checks that the program then ends. Returns the text.
+    Private Function RunProgram(argument As String) As String
         Dim info As New ProcessStartInfo("mono", {Program}) With {.WorkingDirectory = Folder}
         If argument IsNot Nothing Then info.ArgumentList.Add(argument)
         info.Environment("MONO_REGISTRY_PATH") = Registry
@@ -36,15 +36,22 @@ Public Class JobTests
                     windows = Run("xdotool", "search", "--name", "Image Location Remover").Trim()
                 Loop
                 Assert.NotEqual("", windows)
+                Dim text = ""
+                Do While text = "" AndAlso waited.Elapsed.TotalSeconds < 60
+                    Run("xdotool", "key", "--window", windows.Split(vbLf)(0), "ctrl+c")
+                    Threading.Thread.Sleep(250)
+                    text = Run("xclip", "-o", "-selection", "clipboard")
+                Loop
                 For Each window In windows.Split(vbLf)
                     Run("xdotool", "key", "--window", window, "Return")
                 Next
                 Assert.True(p.WaitForExit(30000))
+                Return text
             Finally
                 If Not p.HasExited Then p.Kill()
             End Try
         End Using
-    End Sub
+    End Function
 
     ' Job 1 (no argument) and job 3 (a path that does not exist).
     <Theory>
@@ -62,7 +69,7 @@ Public Class JobTests
         IO.File.Copy(Root & "tests/tiny.jpg", picture)
         Run("exiftool", "-GPSLatitude=48.1", "-GPSLatitudeRef=N", "-Artist=Tester", "-overwrite_original", picture)
         Assert.Contains("GPSLatitude", Run("exiftool", "-s", picture))
-        RunProgram("""" & picture & """")
+        Assert.Contains("Bild mein bild.jpg entfernt.", RunProgram("""" & picture & """"))
         Dim tags = Run("exiftool", "-s", picture)
         Assert.DoesNotContain("GPS", tags)
         Assert.Contains("Tester", tags)
@@ -75,6 +82,14 @@ Public Class JobTests
         Dim picture = IO.Path.Combine(Folder, "ohne.jpg")
         IO.File.Copy(Root & "tests/tiny.jpg", picture)
         RunProgram("""" & picture & """")
+    End Sub
+
+    ' Job 2 on a file that exiftool cannot change: the box must not report success.
+    <Fact>
+    Public Sub ReportsFailureOfExiftool()
+        Dim picture = IO.Path.Combine(Folder, "kaputt.jpg")
+        IO.File.WriteAllText(picture, "kein Bild")
+        Assert.Contains("nicht entfernt", RunProgram("""" & picture & """"))
     End Sub
 
     ' Job 4, as root: as any other user Mono would restart the program again and again.
