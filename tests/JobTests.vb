@@ -76,12 +76,13 @@ Public Class JobTests
         Assert.False(IO.File.Exists(picture & "_original"))
     End Sub
 
-    ' Job 2 on a picture without location: exiftool leaves no backup, and that is no error.
+    ' Job 2 on a picture without location: exiftool leaves no backup and changes nothing, and that is
+    ' no error.
     <Fact>
     Public Sub IgnoresMissingBackup()
         Dim picture = IO.Path.Combine(Folder, "ohne.jpg")
         IO.File.Copy(Root & "tests/tiny.jpg", picture)
-        RunProgram("""" & picture & """")
+        Assert.Contains("Bild ohne.jpg entfernt.", RunProgram("""" & picture & """"))
     End Sub
 
     ' Job 2 on a file that exiftool cannot change: the box must not report success.
