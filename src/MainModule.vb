@@ -57,7 +57,7 @@ Module MainModule
             extkey.Close()
 
             Dim mainMenuKey As Microsoft.Win32.RegistryKey
-            mainMenuKey = .OpenSubKey(ftype + "\\shell", True)
+            mainMenuKey = .OpenSubKey(ftype & "\shell", True)
 
             Dim submenukey As Microsoft.Win32.RegistryKey
             submenukey = mainMenuKey.CreateSubKey("removeLocation")
